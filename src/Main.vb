@@ -5,7 +5,7 @@ Module Main
             ' args(0) is the switch. The remaining arguments are joined with spaces so a file name
             ' split by the shell is rebuilt. With fewer than two arguments nothing happens.
             Dim option1 = String.Join(" ", args, 1, args.Length - 1)
-            Dim appPath = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetName().CodeBase())
+            Dim appPath = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
             Dim pluginFilePath = System.IO.Path.Combine(appPath, option1)
 
             If (System.IO.File.Exists(pluginFilePath)) Then
