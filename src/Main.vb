@@ -192,7 +192,7 @@ Module Main
                 If (found = True) Then
                     Dim plgs2 = New ArrayList
                     plgs2.AddRange(plgsArray)
-                    plgs2.Remove(pluginName)
+                    plgs2.Remove(Array.Find(plgsArray, Function(plgsE) plgsE.Trim = pluginName))
 
                     regKey.SetValue("Plugins", String.Join(";", DirectCast(plgs2.ToArray(GetType(String)), String())))
                 End If

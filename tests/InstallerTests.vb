@@ -36,6 +36,8 @@ Public Class InstallerTests
         Directory.CreateDirectory(Path.Combine(RegistryFolder, CHome, "myplugin"))
         File.WriteAllText(Path.Combine(RegistryFolder, CHome, "myplugin", "values.xml"), "<values><value name=""Size"" type=""string"">2</value></values>")
         File.WriteAllText(Path.Combine(RegistryFolder, DefaultSettings, "values.xml"), "<values><value name=""Theme"" type=""string"">Light</value></values>")
+        ' The entry in Plugins gets spaces around it, as after a hand edit.
+        File.WriteAllText(Path.Combine(RegistryFolder, CHome, "values.xml"), File.ReadAllText(Path.Combine(RegistryFolder, CHome, "values.xml")).Replace(";MyPlugin<", "; MyPlugin <"))
 
         Run("-u", Example)
 
