@@ -4,9 +4,9 @@ Module Main
         If (args.Length > 1) Then
             ' args(0) is the switch. The remaining arguments are joined with spaces so a file name
             ' split by the shell is rebuilt. With fewer than two arguments nothing happens.
-            Dim option1 = String.Join(" ", args, 1, args.Length - 1)
+            Dim pluginFileName = String.Join(" ", args, 1, args.Length - 1)
             Dim appPath = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
-            Dim pluginFilePath = System.IO.Path.Combine(appPath, option1)
+            Dim pluginFilePath = System.IO.Path.Combine(appPath, pluginFileName)
 
             If (System.IO.File.Exists(pluginFilePath)) Then
                 Dim plgFileXml = New System.Xml.XmlDocument
@@ -63,7 +63,7 @@ Module Main
                     MsgBox("Plugin name not defined.")
                 End If
             Else
-                MsgBox(option1 & " does not exist.")
+                MsgBox(pluginFileName & " does not exist.")
             End If
         End If
     End Sub
