@@ -97,7 +97,7 @@ Module Main
                 regKey.SetValue("Plugins", pluginName)
             End If
 
-            Dim cprChanged = False
+            Dim extChanged = False
 
             Dim ext = CStr(regKey.GetValue("ExtensibilityXML", ""))
 
@@ -130,22 +130,22 @@ Module Main
                         ' resource pattern must match the whole attribute, not just the list.
                         ' Every match of the pattern is replaced.
                         ext = System.Text.RegularExpressions.Regex.Replace(ext, My.Resources.pluginsOrderRegEx, String.Format("Order=""{0}""", String.Join(";", DirectCast(pluginsOrderArr.ToArray(GetType(String)), String()))))
-                        cprChanged = True
+                        extChanged = True
                     Else
                         ' An empty order list becomes a list holding only this plugin.
                         ext = System.Text.RegularExpressions.Regex.Replace(ext, My.Resources.pluginsOrderRegEx, String.Format("Order=""{0}""", pluginName))
-                        cprChanged = True
+                        extChanged = True
                     End If
                 End If
             Else
                 ' With no extensibility XML at all, the resource template is filled with the
                 ' plugin name as its only argument.
                 ext = String.Format(My.Resources.extensibilityXml, pluginName)
-                cprChanged = True
+                extChanged = True
             End If
 
             ' ExtensibilityXML and DefaultXML always receive the same text.
-            If (cprChanged = True) Then
+            If (extChanged = True) Then
                 regKey.SetValue("ExtensibilityXML", ext)
                 regKey.SetValue("DefaultXML", ext)
             End If
