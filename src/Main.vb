@@ -87,11 +87,11 @@ Module Main
                 Next
 
                 If (found = False) Then
-                    Dim plgs2 = New ArrayList
-                    plgs2.AddRange(plgsArray)
-                    plgs2.Add(pluginName)
+                    Dim plgsList = New ArrayList
+                    plgsList.AddRange(plgsArray)
+                    plgsList.Add(pluginName)
 
-                    regKey.SetValue("Plugins", String.Join(";", DirectCast(plgs2.ToArray(GetType(String)), String())))
+                    regKey.SetValue("Plugins", String.Join(";", DirectCast(plgsList.ToArray(GetType(String)), String())))
                 End If
             Else
                 regKey.SetValue("Plugins", pluginName)
@@ -190,11 +190,11 @@ Module Main
                 Next
 
                 If (found = True) Then
-                    Dim plgs2 = New ArrayList
-                    plgs2.AddRange(plgsArray)
-                    plgs2.Remove(Array.Find(plgsArray, Function(plgsE) plgsE.Trim = pluginName))
+                    Dim plgsList = New ArrayList
+                    plgsList.AddRange(plgsArray)
+                    plgsList.Remove(Array.Find(plgsArray, Function(plgsE) plgsE.Trim = pluginName))
 
-                    regKey.SetValue("Plugins", String.Join(";", DirectCast(plgs2.ToArray(GetType(String)), String())))
+                    regKey.SetValue("Plugins", String.Join(";", DirectCast(plgsList.ToArray(GetType(String)), String())))
                 End If
             End If
 
