@@ -276,11 +276,11 @@ Module Main
 
                 layerXNs = cformXN.SelectNodes("comment()")
 
-                For Each layerXN As System.Xml.XmlNode In layerXNs
+                For Each commentXN As System.Xml.XmlNode In layerXNs
                     ' The comment match ignores case and surrounding whitespace, unlike the layer
                     ' ID match.
-                    If (layerXN.InnerText.Trim.ToLower = pluginName.ToLower) Then
-                        cformXN.RemoveChild(layerXN)
+                    If (commentXN.InnerText.Trim.ToLower = pluginName.ToLower) Then
+                        cformXN.RemoveChild(commentXN)
                     End If
                 Next
 
@@ -325,9 +325,9 @@ Module Main
 
                 layerXNs = cformXN.SelectNodes("comment()")
 
-                For Each layerXN As System.Xml.XmlNode In layerXNs
-                    If (layerXN.InnerText.Trim.ToLower = pluginName.ToLower) Then
-                        cformXN.RemoveChild(layerXN)
+                For Each commentXN As System.Xml.XmlNode In layerXNs
+                    If (commentXN.InnerText.Trim.ToLower = pluginName.ToLower) Then
+                        cformXN.RemoveChild(commentXN)
                     End If
                 Next
 
