@@ -157,8 +157,7 @@ Module Main
             If (regKey IsNot Nothing) Then
                 ' Every value under DefaultSettings is deleted, not only this plugin's. A missing
                 ' subkey for the plugin is ignored.
-                Dim valueNames = regKey.GetValueNames()
-                For Each vn In valueNames
+                For Each vn In regKey.GetValueNames()
                     regKey.DeleteValue(vn, False)
                 Next
 
@@ -232,8 +231,7 @@ Module Main
             regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Security\CHome\DefaultSettings\", True)
 
             If (regKey IsNot Nothing) Then
-                Dim valueNames = regKey.GetValueNames()
-                For Each vn In valueNames
+                For Each vn In regKey.GetValueNames()
                     regKey.DeleteValue(vn, False)
                 Next
 
